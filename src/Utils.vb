@@ -562,7 +562,7 @@ Friend Class Utils
                 Return "00:00:00"
             End If
         Else
-            Dim timespan = TimeSpan.FromSeconds(System.Math.Ceiling(seconds))
+            Dim timespan = System.TimeSpan.FromSeconds(System.Math.Ceiling(seconds))
             If mmss Then
 
                 Return String.Format("{0:00}:{1:00}", timespan.Hours * 60 + timespan.Minutes, timespan.Seconds)

@@ -1,0 +1,8 @@
+''' <summary>
+''' Holds the program's one Log instance, which MianWindow starts when it loads.
+''' </summary>
+Public Module Program
+
+    Public Property Logger As Log
+
+End Module
