@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text
 
 ''' <summary>
 ''' Reads and writes keys of an INI file: "[section]" lines followed by "key=value" lines.
@@ -50,7 +49,7 @@ Public Class INI
                 lines.Add(entry)
             End If
             Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(file)))
-            IO.File.WriteAllLines(file, lines, Encoding.UTF8)
+            IO.File.WriteAllLines(file, lines)
         End SyncLock
     End Sub
 

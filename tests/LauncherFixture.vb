@@ -18,13 +18,17 @@ Public Class LauncherFixture
     Implements IDisposable
 
     Public ReadOnly DataDir As String = Path.Combine(Path.GetTempPath(), "selverio-tests-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Catalog As String = Path.Combine(DataDir, "catalog")
     Public Window As MianWindow
     Private ReadOnly m_portTaker As TcpListener
+    Private ReadOnly m_vendorServer As TcpListener
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", DataDir)
         m_portTaker = New TcpListener(IPAddress.Loopback, Config.WsPorts(0))
         m_portTaker.Start()
+        Directory.CreateDirectory(Catalog)
+        m_vendorServer = Global.VendorServer.VendorServer.Start(Catalog)
         Dim loaded As New ManualResetEventSlim()
         Dim ui As New Thread(Sub()
                                  Window = New MianWindow()
@@ -46,6 +50,17 @@ Public Class LauncherFixture
         End While
     End Sub
 
+    ''' <summary>True once a server listens on the port.</summary>
+    Public Shared Function Listening(port As Integer) As Boolean
+        Try
+            Using client As New TcpClient("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
     ''' <summary>Hands text to the window as a launched app's WM_COPYDATA message.</summary>
     Public Sub SendWindowMessage(text As String)
         Dim data As New MessageHelper.COPYDATASTRUCT With {.dwData = New IntPtr(100), .lpData = text, .cbData = text.Length + 1}
@@ -58,6 +73,7 @@ Public Class LauncherFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_portTaker.Stop()
+        m_vendorServer.Stop()
     End Sub
 End Class
 
