@@ -127,7 +127,13 @@ Public Class Updater
 
         If Not String.IsNullOrEmpty(appUpdateUrl) Then Return appUpdateUrl
 
-        Dim url = GetValueFromIniFile(enumIniValueType.DownloadUrl, appName, appChannel)
+        Dim iniChannel = appChannel
+        If info IsNot Nothing AndAlso File.Exists(info.AppPath) Then
+            Dim currentVersion = GetFileVersion(info.AppPath)
+            If String.IsNullOrEmpty(currentVersion) Then currentVersion = GetAppVersionFromRegistry(info.AppName)
+            iniChannel = GetAppChannelName(currentVersion, appChannel)
+        End If
+        Dim url = GetValueFromIniFile(enumIniValueType.DownloadUrl, appName, iniChannel)
         If Not String.IsNullOrEmpty(url) Then
             Try
                 Dim bb As New Uri(url)

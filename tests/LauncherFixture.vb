@@ -30,17 +30,21 @@ Public Class LauncherFixture
         Directory.CreateDirectory(Catalog)
         m_vendorServer = Global.VendorServer.VendorServer.Start(Catalog)
         Dim loaded As New ManualResetEventSlim()
-        Dim ui As New Thread(Sub()
-                                 Window = New MianWindow()
-                                 AddHandler Window.Load, Sub() loaded.Set()
-                                 Application.Run(Window)
-                             End Sub)
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.IsBackground = True
-        ui.Start()
+        Window = New MianWindow()
+        AddHandler Window.Load, Sub() loaded.Set()
+        Run(Window)
         Assert.True(loaded.Wait(30000))
         WaitFor(Function() Messenger.WebsocktAppServers.Count = 2)
     End Sub
+
+    ''' <summary>Runs the window on its own UI thread, as the program runs its window.</summary>
+    Public Shared Function Run(form As MianWindow) As Thread
+        Dim ui As New Thread(Sub() Application.Run(form))
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.IsBackground = True
+        ui.Start()
+        Return ui
+    End Function
 
     Public Shared Sub WaitFor(condition As Func(Of Boolean))
         Dim deadline = DateTime.Now.AddSeconds(30)

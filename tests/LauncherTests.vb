@@ -24,6 +24,27 @@ Public Class LauncherTests
     End Sub
 
     <Fact>
+    Public Sub ASecondWindowInTheSameProcessClosesOnLoadAndStartsNoServer()
+        Dim second As New MianWindow()
+        Assert.True(LauncherFixture.Run(second).Join(30000))
+        Assert.True(second.IsDisposed)
+        Assert.Equal(2, Messenger.WebsocktAppServers.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AMessageFromAnAppNoPageLaunchedGoesToEveryPageOnWsAndWss()
+        Using ws As New PageClient(WsUrl()), wss As New PageClient("wss://127.0.0.1:" & Config.WssPorts(0) & "/")
+            m_launcher.SendWindowMessage("{""K"":""AppShown"",""V"":{""app_name"":""UnlaunchedApp"",""pid"":""2"",""handle"":""6""}}")
+            m_launcher.SendWindowMessage("{""K"":""Progress"",""V"":{""app_name"":""UnlaunchedApp"",""step"":4}}")
+            For Each page In {ws, wss}
+                Dim broadcast = page.NextReply("ResponseProgress")
+                Assert.Equal(4, broadcast("V")("step").Value(Of Integer))
+                Assert.Equal("", broadcast("S").ToString())
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TextThatIsNotJsonGetsInvalidFormat()
         Using page As New PageClient(WsUrl())
             page.Socket.Send("not json")
