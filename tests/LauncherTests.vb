@@ -13,9 +13,13 @@ Public Class LauncherTests
         Return "ws://127.0.0.1:" & Config.WsPorts(1) & "/"
     End Function
 
+    Public Shared Function WssUrl() As String
+        Return "wss://127.0.0.1:" & Config.WssPorts(0) & "/"
+    End Function
+
     <Fact>
     Public Sub PagesGetHelloOverWsOnTheNextFreePortAndOverWss()
-        Using ws As New PageClient(WsUrl()), wss As New PageClient("wss://127.0.0.1:" & Config.WssPorts(0) & "/")
+        Using ws As New PageClient(WsUrl()), wss As New PageClient(WssUrl())
             Assert.NotEqual("", ws.SessionID)
             Assert.EndsWith(", none", ws.Hello("V")("Client").ToString())
             Assert.NotEqual("", wss.SessionID)
@@ -33,7 +37,7 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub AMessageFromAnAppNoPageLaunchedGoesToEveryPageOnWsAndWss()
-        Using ws As New PageClient(WsUrl()), wss As New PageClient("wss://127.0.0.1:" & Config.WssPorts(0) & "/")
+        Using ws As New PageClient(WsUrl()), wss As New PageClient(WssUrl())
             m_launcher.SendWindowMessage("{""K"":""AppShown"",""V"":{""app_name"":""UnlaunchedApp"",""pid"":""2"",""handle"":""6""}}")
             m_launcher.SendWindowMessage("{""K"":""Progress"",""V"":{""app_name"":""UnlaunchedApp"",""step"":4}}")
             For Each page In {ws, wss}
