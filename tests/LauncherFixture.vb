@@ -93,6 +93,7 @@ Public Class PageClient
     Public ReadOnly Socket As WebSocket
     Public ReadOnly Replies As New BlockingCollection(Of JObject)
     Public ReadOnly Hello As JObject
+    Private ReadOnly m_passedOver As New List(Of JObject)
 
     Public Sub New(url As String)
         Socket = New WebSocket(url)
@@ -117,12 +118,20 @@ Public Class PageClient
         Socket.Send(JsonConvert.SerializeObject(New With {.K = key, .V = value}))
     End Sub
 
-    ''' <summary>The next reply with this key; replies with other keys before it are dropped.</summary>
+    ''' <summary>
+    ''' The first reply with this key, from those passed over before or else the next to come; replies with
+    ''' other keys are kept for later calls, since the launcher may send them from different threads.
+    ''' </summary>
     Public Function NextReply(key As String) As JObject
-        Dim reply As JObject = Nothing
-        Do
+        Dim reply = m_passedOver.FirstOrDefault(Function(r) r("K").ToString() = key)
+        Do While reply Is Nothing
             If Not Replies.TryTake(reply, 30000) Then Throw New TimeoutException(key)
-        Loop Until reply("K").ToString() = key
+            If reply("K").ToString() <> key Then
+                m_passedOver.Add(reply)
+                reply = Nothing
+            End If
+        Loop
+        m_passedOver.Remove(reply)
         Return reply
     End Function
 
