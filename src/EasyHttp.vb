@@ -67,7 +67,7 @@ Public Class EasyHttp
         ' Each part is opened by CRLF, "--" and the boundary, so field parts and the file part are
         ' separated.
         Dim boundaryBytes As Byte() = Encoding.ASCII.GetBytes(Convert.ToString(vbCr & vbLf & "--") & boundary & vbCr & vbLf)
-        Dim formDataTemplate As String = vbCr & vbLf & "--" & boundary & vbCr & vbLf & "Content-Disposition: form-data; name=""{0}"";" & vbCr & vbLf & vbCr & vbLf & "{1}"
+        Dim formDataTemplate As String = vbCr & vbLf & "--" & boundary & vbCr & vbLf & "Content-Disposition: form-data; name=""{0}""" & vbCr & vbLf & vbCr & vbLf & "{1}"
 
         If NameValueCollection IsNot Nothing Then
             For Each key As String In NameValueCollection.Keys
@@ -75,16 +75,16 @@ Public Class EasyHttp
                 Dim formitembytes As Byte() = Encoding.UTF8.GetBytes(formitem)
                 _Stream.Write(formitembytes, 0, formitembytes.Length)
             Next key
-            _Stream.Write(boundaryBytes, 0, boundaryBytes.Length)
         End If
 
 
-        Dim headerTemplate As String = "Content-Disposition: form-data; name=""{0}""; filename=""{1}""" + vbCr & vbLf + " Content-Type: application/octet-stream" & vbCr & vbLf & vbCr & vbLf
+        Dim headerTemplate As String = "Content-Disposition: form-data; name=""{0}""; filename=""{1}""" + vbCr & vbLf + "Content-Type: application/octet-stream" & vbCr & vbLf & vbCr & vbLf
         If (Not String.IsNullOrEmpty(FileName) AndAlso File.Exists(FileName)) Then
             ' The file part's field name is always "file", and the filename is the path exactly as
             ' passed.
             Dim header As String = String.Format(headerTemplate, "file", FileName)
             Dim headerbytes As Byte() = Encoding.UTF8.GetBytes(header)
+            _Stream.Write(boundaryBytes, 0, boundaryBytes.Length)
             _Stream.Write(headerbytes, 0, headerbytes.Length)
 
             Dim fileStream As New FileStream(FileName, FileMode.Open, FileAccess.Read)
@@ -97,9 +97,11 @@ Public Class EasyHttp
                 If (bytesRead <= 0) Then Exit Do
                 _Stream.Write(buffer, 0, bytesRead)
             Loop
-            _Stream.Write(boundaryBytes, 0, boundaryBytes.Length)
             fileStream.Close()
         End If
+        ' The body ends with the closing delimiter: CRLF, "--", the boundary and "--".
+        Dim closingBytes As Byte() = Encoding.ASCII.GetBytes(vbCr & vbLf & "--" & boundary & "--" & vbCr & vbLf)
+        _Stream.Write(closingBytes, 0, closingBytes.Length)
 
 
         ' ContentLength must be set before GetRequestStream, so the whole body is built in memory
