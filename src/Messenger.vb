@@ -18,7 +18,6 @@ Public Class Messenger
     ''' </summary>
     Public Shared Sub Send(wsConnection As WebSocketSession, key As String, Optional obj As Object = Nothing)
         Try
-            obj.GetType()
             Dim str As String = String.Empty
 
             ' Only a direct reply carries the session ID. A broadcast is tagged with an empty ID.

@@ -40,10 +40,12 @@ Public Class LauncherTests
         Using ws As New PageClient(WsUrl()), wss As New PageClient(WssUrl())
             m_launcher.SendWindowMessage("{""K"":""AppShown"",""V"":{""app_name"":""UnlaunchedApp"",""pid"":""2"",""handle"":""6""}}")
             m_launcher.SendWindowMessage("{""K"":""Progress"",""V"":{""app_name"":""UnlaunchedApp"",""step"":4}}")
+            Messenger.Send(Nothing, "Ping")
             For Each page In {ws, wss}
                 Dim broadcast = page.NextReply("ResponseProgress")
                 Assert.Equal(4, broadcast("V")("step").Value(Of Integer))
                 Assert.Equal("", broadcast("S").ToString())
+                Assert.Equal("{""K"":""ResponsePing"",""S"":""""}", page.NextReply("ResponsePing").ToString(Newtonsoft.Json.Formatting.None))
             Next
         End Using
     End Sub
