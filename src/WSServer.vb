@@ -19,6 +19,8 @@ Public Class WSServer
     Public Event onClientDisconnected As onClientDisconnectedEventHandler
     Public Event onMessageReceived As onMessageReceivedEventHandler
 
+    ''' <summary>The ports the plain server tries, in order.</summary>
+    Public Property WsPorts As Integer() = Config.WsPorts
 
     Sub New()
 
@@ -36,7 +38,7 @@ Public Class WSServer
                                   ' Ports are tried in list order and the loop stops at the first
                                   ' server that starts, so at most one plain server runs; if every
                                   ' port fails, none runs and only the log shows it.
-                                  For Each port As Integer In Config.WsPorts
+                                  For Each port As Integer In WsPorts
                                       If StartServer(port, False) = True Then
                                           Exit For
                                       End If

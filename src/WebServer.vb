@@ -46,6 +46,7 @@ Public Class WebServer
         m_HandleWebRequestCallback = handlerCallback
 
         Dim wsserver = New SelveRio.WSServer
+        If m_websocketPorts IsNot Nothing Then wsserver.WsPorts = m_websocketPorts
         AddHandler wsserver.onMessageReceived, Sub(s, e)
                                                    HandleWebsocketRequest(s, e)
                                                End Sub
