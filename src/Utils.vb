@@ -332,8 +332,8 @@ Friend Class Utils
     End Function
 
     Public Shared Function GetTimestamp() As Long
-        Dim startTime As DateTime = TimeZone.CurrentTimeZone.ToLocalTime(New DateTime(1970, 1, 1))
-        Return CType((Now() - startTime).TotalSeconds, Long)
+        Dim startTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+        Return CType((DateTime.UtcNow - startTime).TotalSeconds, Long)
     End Function
 
 

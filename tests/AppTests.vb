@@ -115,6 +115,7 @@ Public Class AppTests
             Dim stored = INI.GetINI(Section, "DownloadUrl", "", Config.UpdateINIFile)
             Assert.Equal("http://support.vendor.example/down.php?softid=demoapp", stored)
             Assert.NotEqual("", INI.GetINI(Section, "CheckTime", "", Config.UpdateINIFile))
+            Assert.InRange(Utils.GetTimestamp() - DateTimeOffset.UtcNow.ToUnixTimeSeconds(), -1, 1)
             page.NextReply("ResponseAppClosed")
 
             page.Send("LaunchApp", New With {.app_name = "DemoApp"})

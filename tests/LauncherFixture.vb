@@ -25,6 +25,10 @@ Public Class LauncherFixture
 
     Public Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", DataDir)
+        ' A local zone in daylight saving time now, so that a wrong offset shows in timestamps.
+        Dim berlinSummer = TimeZoneInfo.FindSystemTimeZoneById("Europe/Berlin").IsDaylightSavingTime(DateTime.UtcNow)
+        Environment.SetEnvironmentVariable("TZ", If(berlinSummer, "Europe/Berlin", "Australia/Sydney"))
+        TimeZoneInfo.ClearCachedData()
         m_portTaker = New TcpListener(IPAddress.Loopback, Config.WsPorts(0))
         m_portTaker.Start()
         Directory.CreateDirectory(Catalog)
