@@ -18,6 +18,7 @@ Public Class EasyHttp
             If (Not _HttpWebResponse Is Nothing AndAlso _HttpWebResponse.StatusCode = HttpStatusCode.OK) Then
                 Return _HttpWebResponse.GetResponseStream()
             End If
+            If _HttpWebResponse IsNot Nothing Then _HttpWebResponse.Close()
         Catch ex As Exception
         End Try
         Return Nothing

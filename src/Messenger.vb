@@ -34,7 +34,10 @@ Public Class Messenger
                     Dim sessions = s.GetAllSessions
                     If sessions IsNot Nothing Then
                         For Each session As WebSocketSession In sessions
-                            session.Send(str)
+                            Try
+                                session.Send(str)
+                            Catch ex As Exception
+                            End Try
                         Next
                     End If
                 Next

@@ -60,24 +60,29 @@ Public Class Updater
     End Property
 
     Private Shared Property StateDict As Dictionary(Of String, Object)
+    Private Shared ReadOnly StateLock As New Object
 #End Region
 
 #Region "State Set/Get"
     Public Shared Sub SetState(Action As enumStateAction, AppName As String, value As Boolean)
-        If StateDict Is Nothing Then StateDict = New Dictionary(Of String, Object)
-        Dim key = String.Format("{0}-{1}", AppName, Action.ToString())
-        If StateDict.ContainsKey(key) Then
-            StateDict(key) = value
-        Else
-            StateDict.Add(key, value)
-        End If
+        SyncLock StateLock
+            If StateDict Is Nothing Then StateDict = New Dictionary(Of String, Object)
+            Dim key = String.Format("{0}-{1}", AppName, Action.ToString())
+            If StateDict.ContainsKey(key) Then
+                StateDict(key) = value
+            Else
+                StateDict.Add(key, value)
+            End If
+        End SyncLock
     End Sub
 
     Public Shared Function GetState(Action As enumStateAction, AppName As String) As Boolean
-        If StateDict Is Nothing Then StateDict = New Dictionary(Of String, Object)
-        Dim key = String.Format("{0}-{1}", AppName, Action.ToString())
-        If StateDict.ContainsKey(key) Then Return CBool(StateDict(key))
-        Return False
+        SyncLock StateLock
+            If StateDict Is Nothing Then StateDict = New Dictionary(Of String, Object)
+            Dim key = String.Format("{0}-{1}", AppName, Action.ToString())
+            If StateDict.ContainsKey(key) Then Return CBool(StateDict(key))
+            Return False
+        End SyncLock
     End Function
 #End Region
 
@@ -410,7 +415,7 @@ Public Class Updater
                                                          SetState(enumStateAction.Updating, Name, False)
                                                          Dim actualsize As Long = 0
                                                          If File.Exists(temp) Then actualsize = (New FileInfo(temp)).Length
-                                                         If String.IsNullOrEmpty(wc.ErrorMessage) AndAlso actualsize = filesize Then
+                                                         If String.IsNullOrEmpty(wc.ErrorMessage) AndAlso (filesize < 0 OrElse actualsize = filesize) Then
                                                              success = True
                                                              Messenger.Send(wsConnection, "UpdateCompleted", New With {.app_name = Name, .success = Int(True)})
                                                              Messenger.Send(wsConnection, "Installing", New With {.app_name = Name})

@@ -65,7 +65,7 @@ Public Class XWebClient
     ''' <summary>
     ''' Asynchronous path: stores the request headers and the extension from Content-Type before
     ''' raising ResponseHeadersReceived. On failure it sets ErrorMessage, raises
-    ''' RequestErrorOccurred and returns Nothing instead of throwing.
+    ''' RequestErrorOccurred and rethrows, so the base client reports the real error.
     ''' </summary>
     Protected Overrides Function GetWebResponse(request As WebRequest, result As IAsyncResult) As WebResponse
         Try
@@ -78,6 +78,7 @@ Public Class XWebClient
         Catch ex As Exception
             ErrorMessage = ex.Message
             RaiseEvent RequestErrorOccurred(Me, ex)
+            Throw
         End Try
         Return Nothing
     End Function
@@ -91,6 +92,7 @@ Public Class XWebClient
         Catch ex As Exception
             ErrorMessage = ex.Message
             RaiseEvent RequestErrorOccurred(Me, ex)
+            Throw
         End Try
         Return Nothing
     End Function
