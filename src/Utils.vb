@@ -219,11 +219,13 @@ Friend Class Utils
                 Return String.Empty
             End Try
 
-            Dim descsp = New DESCryptoServiceProvider()
-            Dim ms As New MemoryStream(DeKey)
-            Dim cs As New CryptoStream(ms, descsp.CreateDecryptor(byKey, ivdata), CryptoStreamMode.Read)
-            Dim sr = New StreamReader(cs)
-            Return sr.ReadToEnd()
+            Using descsp = New DESCryptoServiceProvider(), decryptor = descsp.CreateDecryptor(byKey, ivdata)
+                Dim ms As New MemoryStream(DeKey)
+                Dim cs As New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
+                Using sr = New StreamReader(cs)
+                    Return sr.ReadToEnd()
+                End Using
+            End Using
 
         Catch ex As Exception
         End Try
@@ -240,6 +242,7 @@ Friend Class Utils
                 regKey = My.Computer.Registry.CurrentUser.CreateSubKey(path)
             End If
             regKey.SetValue(Key, Value.ToString(), Microsoft.Win32.RegistryValueKind.String)
+            regKey.Close()
         Catch ex As Exception
         End Try
 
@@ -254,6 +257,7 @@ Friend Class Utils
                 regKey = My.Computer.Registry.CurrentUser.CreateSubKey(path, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
             Dim obj = regKey.GetValue(Key)
+            regKey.Close()
             If obj IsNot Nothing Then
                 Return obj.ToString()
             End If
@@ -265,7 +269,7 @@ Friend Class Utils
     End Function
 
     Friend Shared Function EscapeJsonCharacters(InputString As String) As String
-        InputString = InputString.Replace(vbCrLf, "")
+        InputString = If(InputString, "").Replace(vbCrLf, "")
         Return Uri.EscapeUriString(InputString)
 
     End Function
@@ -526,7 +530,7 @@ Friend Class Utils
 
                 Dim counter As Integer = 1
 
-                Dim match = Regex.Match(filepath, "(.+) \((\d+)\)\.\w+")
+                Dim match = Regex.Match(IO.Path.GetFileName(filepath), "(.+) \((\d+)\)\.\w+")
                 If match.Success Then
                     name = match.Groups(1).Value
                     counter = Integer.Parse(match.Groups(2).Value)
@@ -565,7 +569,7 @@ Friend Class Utils
             Dim timespan = System.TimeSpan.FromSeconds(System.Math.Ceiling(seconds))
             If mmss Then
 
-                Return String.Format("{0:00}:{1:00}", timespan.Hours * 60 + timespan.Minutes, timespan.Seconds)
+                Return String.Format("{0:00}:{1:00}", (timespan.Days * 24 + timespan.Hours) * 60 + timespan.Minutes, timespan.Seconds)
 
             Else
                 Return timespan.ToString()
