@@ -80,7 +80,6 @@ Public Class XWebClient
             RaiseEvent RequestErrorOccurred(Me, ex)
             Throw
         End Try
-        Return Nothing
     End Function
 
     ''' <summary>
@@ -94,7 +93,6 @@ Public Class XWebClient
             RaiseEvent RequestErrorOccurred(Me, ex)
             Throw
         End Try
-        Return Nothing
     End Function
 
     Protected Overrides Sub OnDownloadStringCompleted(e As DownloadStringCompletedEventArgs)
