@@ -1,5 +1,5 @@
 ''' <summary>
-''' Holds the program's one Log instance, which MianWindow starts when it loads.
+''' Holds the program's one Log instance, which MainWindow starts when it loads.
 ''' </summary>
 Public Module Program
 

@@ -141,7 +141,7 @@ Public Class AppTests
     Public Sub UpdateLauncherDownloadsAndRunsTheInstallerThenEnds()
         PutInCatalog(1)
         Dim dataDir = Path.Combine(m_launcher.DataDir, "launcher-process")
-        Dim start As New ProcessStartInfo("mono", """" & GetType(MianWindow).Assembly.Location & """") With {.UseShellExecute = False}
+        Dim start As New ProcessStartInfo("mono", """" & GetType(MainWindow).Assembly.Location & """") With {.UseShellExecute = False}
         start.EnvironmentVariables("XDG_DATA_HOME") = dataDir
         Using program = Process.Start(start)
             LauncherFixture.WaitFor(Function() LauncherFixture.Listening(Config.WsPorts(2)))

@@ -11,7 +11,7 @@ Imports Newtonsoft.Json.Linq
 Imports WebSocketSharp
 
 ''' <summary>
-''' Starts MianWindow on its own UI thread, as the program does, with its data folder in a fresh
+''' Starts MainWindow on its own UI thread, as the program does, with its data folder in a fresh
 ''' temporary folder and the first ws port already taken.
 ''' </summary>
 Public Class LauncherFixture
@@ -19,7 +19,7 @@ Public Class LauncherFixture
 
     Public ReadOnly DataDir As String = Path.Combine(Path.GetTempPath(), "selverio-tests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Catalog As String = Path.Combine(DataDir, "catalog")
-    Public Window As MianWindow
+    Public Window As MainWindow
     Private ReadOnly m_portTaker As TcpListener
     Private ReadOnly m_vendorServer As TcpListener
 
@@ -34,7 +34,7 @@ Public Class LauncherFixture
         Directory.CreateDirectory(Catalog)
         m_vendorServer = Global.VendorServer.VendorServer.Start(Catalog)
         Dim loaded As New ManualResetEventSlim()
-        Window = New MianWindow()
+        Window = New MainWindow()
         AddHandler Window.Load, Sub() loaded.Set()
         Run(Window)
         Assert.True(loaded.Wait(30000))
@@ -42,7 +42,7 @@ Public Class LauncherFixture
     End Sub
 
     ''' <summary>Runs the window on its own UI thread, as the program runs its window.</summary>
-    Public Shared Function Run(form As MianWindow) As Thread
+    Public Shared Function Run(form As MainWindow) As Thread
         Dim ui As New Thread(Sub() Application.Run(form))
         ui.SetApartmentState(ApartmentState.STA)
         ui.IsBackground = True

@@ -30,7 +30,7 @@ Public Class LauncherTests
     <Fact>
     Public Sub ASecondWindowInTheSameProcessClosesOnLoadAndStartsNoServer()
         Dim servers = Messenger.WebsocktAppServers.Count
-        Dim second As New MianWindow()
+        Dim second As New MainWindow()
         Assert.True(LauncherFixture.Run(second).Join(30000))
         Assert.True(second.IsDisposed)
         Assert.Equal(servers, Messenger.WebsocktAppServers.Count)

@@ -15,7 +15,7 @@ Namespace My
         End Sub
         
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.SelveRio.MianWindow
+            Me.MainForm = Global.SelveRio.MainWindow
         End Sub
     End Class
 End Namespace

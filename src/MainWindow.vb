@@ -6,10 +6,10 @@ Imports SuperSocket.WebSocket
 ''' The launcher's window: it starts the log and the ws and wss servers, and answers the requests
 ''' that come from pages over WebSocket and from launched apps as WM_COPYDATA window messages.
 ''' </summary>
-Public Class MianWindow
+Public Class MainWindow
     Inherits Form
 
-    Private Sub MianWindow_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub MainWindow_Load(sender As Object, e As EventArgs) Handles Me.Load
         IO.Directory.CreateDirectory(Config.LauncherDir)
         Logger = New Log(Config.LogFile, My.Application.Info.Version.ToString)
         If Not SingleInstance.CreateMutex() Then
@@ -23,7 +23,7 @@ Public Class MianWindow
         Updater.CheckUpdates()
     End Sub
 
-    Private Sub MianWindow_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub MainWindow_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         SingleInstance.ReleaseMutex()
     End Sub
 
