@@ -5,7 +5,7 @@ Public Class Messenger
     ''' <summary>
     ''' Broadcasts from Send reach only the servers in this list.
     ''' </summary>
-    Public Shared Property WebsocktAppServers As New List(Of WebSocketServer)
+    Public Shared Property WebsocketAppServers As New List(Of WebSocketServer)
     Public Shared Property InvokeControl As Control = Nothing
 
     Public Shared Function GetHelloMessage(client As String) As String
@@ -30,7 +30,7 @@ Public Class Messenger
             If wsConnection IsNot Nothing Then
                 wsConnection.Send(str)
             Else
-                For Each s As WebSocketServer In WebsocktAppServers
+                For Each s As WebSocketServer In WebsocketAppServers
                     Dim sessions = s.GetAllSessions
                     If sessions IsNot Nothing Then
                         For Each session As WebSocketSession In sessions

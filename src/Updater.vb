@@ -232,7 +232,7 @@ Public Class Updater
             Dim bw As New BackgroundWorker
             AddHandler bw.DoWork, Sub()
                                       Try
-                                          Dim updateRequest = ParaseJsonFromNameValueCollection(New Specialized.NameValueCollection From {
+                                          Dim updateRequest = ParseJsonFromNameValueCollection(New Specialized.NameValueCollection From {
                                              {"protocol_version", "1"},
                                              {"platform", "windows"},
                                              {"app_type", appChannel},
@@ -253,12 +253,12 @@ Public Class Updater
                                               Dim docResponse As New XmlDocument
                                               docResponse.XmlResolver = Nothing
                                               docResponse.Load(GetStreamFromString(updateResponse))
-                                              Dim noteResponse = docResponse.SelectSingleNode("/item")
-                                              Dim versionLastest = New Version(noteResponse.SelectSingleNode("version").InnerText)
-                                              Dim downloadUrl = noteResponse.SelectSingleNode("url").InnerText
+                                              Dim nodeResponse = docResponse.SelectSingleNode("/item")
+                                              Dim versionLatest = New Version(nodeResponse.SelectSingleNode("version").InnerText)
+                                              Dim downloadUrl = nodeResponse.SelectSingleNode("url").InnerText
                                               Dim currentVersion = New Version(appVersion)
-                                              If versionLastest > currentVersion Then
-                                                  INI.WriteINI(updateIniSectionName, "LastVersion", versionLastest.ToString, Config.UpdateINIFile)
+                                              If versionLatest > currentVersion Then
+                                                  INI.WriteINI(updateIniSectionName, "LastVersion", versionLatest.ToString, Config.UpdateINIFile)
                                                   INI.WriteINI(updateIniSectionName, "DownloadUrl", downloadUrl, Config.UpdateINIFile)
                                                   INI.WriteINI(updateIniSectionName, "CheckTime", Now.ToString, Config.UpdateINIFile)
                                               End If

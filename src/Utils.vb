@@ -63,7 +63,7 @@ Friend Class Utils
 
     End Function
 
-    Public Shared Function DESEncodeEncodeWithBase64(ClearString As String, Optional Password As String = "") As String
+    Public Shared Function DESEncodeWithBase64(ClearString As String, Optional Password As String = "") As String
         Try
             Password = GetDesKey(Password)
             Dim sb As New StringBuilder()
@@ -274,7 +274,7 @@ Friend Class Utils
 
     End Function
 
-    Friend Shared Function ParaseJsonFromNameValueCollection(nvc As NameValueCollection, Optional noEscapeKeys() As String = Nothing) As String
+    Friend Shared Function ParseJsonFromNameValueCollection(nvc As NameValueCollection, Optional noEscapeKeys() As String = Nothing) As String
         If nvc IsNot Nothing Then
             Dim sb = New StringBuilder()
             sb.Append("{")
@@ -423,7 +423,7 @@ Friend Class Utils
         Return String.Empty
     End Function
 
-    Public Shared Function GetDictionalItemValue(dict As Dictionary(Of String, String), key As String) As String
+    Public Shared Function GetDictionaryItemValue(dict As Dictionary(Of String, String), key As String) As String
         If dict IsNot Nothing AndAlso dict.ContainsKey(key) Then
             Return dict(key)
         End If

@@ -86,10 +86,10 @@ Public Class WSServer
                 Return False
             End If
 
-            ' Only servers that started get handlers and are kept in Messenger.WebsocktAppServers.
+            ' Only servers that started get handlers and are kept in Messenger.WebsocketAppServers.
             RegisterEvent(m_superWebSocket, ip, port)
 
-            Messenger.WebsocktAppServers.Add(m_superWebSocket)
+            Messenger.WebsocketAppServers.Add(m_superWebSocket)
             Return True
 
         Catch e As Exception

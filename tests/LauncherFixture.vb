@@ -38,7 +38,7 @@ Public Class LauncherFixture
         AddHandler Window.Load, Sub() loaded.Set()
         Run(Window)
         Assert.True(loaded.Wait(30000))
-        WaitFor(Function() Messenger.WebsocktAppServers.Count = 2)
+        WaitFor(Function() Messenger.WebsocketAppServers.Count = 2)
     End Sub
 
     ''' <summary>Runs the window on its own UI thread, as the program runs its window.</summary>

@@ -29,19 +29,19 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub ASecondWindowInTheSameProcessClosesOnLoadAndStartsNoServer()
-        Dim servers = Messenger.WebsocktAppServers.Count
+        Dim servers = Messenger.WebsocketAppServers.Count
         Dim second As New MainWindow()
         Assert.True(LauncherFixture.Run(second).Join(30000))
         Assert.True(second.IsDisposed)
-        Assert.Equal(servers, Messenger.WebsocktAppServers.Count)
+        Assert.Equal(servers, Messenger.WebsocketAppServers.Count)
     End Sub
 
     <Fact>
     Public Sub AWebServerBuiltWithWebsocketPortsServesPagesOnThem()
-        Dim servers = Messenger.WebsocktAppServers.Count
+        Dim servers = Messenger.WebsocketAppServers.Count
         Dim port = Config.WsPorts.Last() + 1
         Call New WebServer(m_launcher.Window, {port}, Nothing).Start(Nothing)
-        LauncherFixture.WaitFor(Function() Messenger.WebsocktAppServers.Count = servers + 2)
+        LauncherFixture.WaitFor(Function() Messenger.WebsocketAppServers.Count = servers + 2)
         Using page As New PageClient("ws://127.0.0.1:" & port & "/")
             Assert.NotEqual("", page.SessionID)
         End Using
