@@ -121,12 +121,12 @@ Public Class EasyHttp
         requestStream.Close()
 
         Dim _WebResponse As WebResponse = _HttpWebRequest.GetResponse()
-        Dim CString As String = Utils.GetStringFromStream(_WebResponse.GetResponseStream())
+        Dim responseString As String = Utils.GetStringFromStream(_WebResponse.GetResponseStream())
 
         _WebResponse.Close()
         _HttpWebRequest = Nothing
 
-        Return CString
+        Return responseString
 
     End Function
 

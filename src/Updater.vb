@@ -51,7 +51,7 @@ Public Class Updater
         End Get
         Set(value As String)
             Try
-                Dim bb As New Uri(value)
+                Dim parsedUri As New Uri(value)
                 m_launcherUpdateUrl = value
             Catch ex As Exception
                 m_launcherUpdateUrl = String.Empty
@@ -141,7 +141,7 @@ Public Class Updater
         Dim url = GetValueFromIniFile(enumIniValueType.DownloadUrl, appName, iniChannel)
         If Not String.IsNullOrEmpty(url) Then
             Try
-                Dim bb As New Uri(url)
+                Dim parsedUri As New Uri(url)
                 Return url
             Catch ex As Exception
 

@@ -42,24 +42,24 @@ Friend Class Utils
     End Function
 
     Private Shared Function GetDesKey(Password As String) As String
-        Dim psds = RegexGetAll(Password, "[a-zA-Z]")
-        If psds.Length = 0 Then
+        Dim letters = RegexGetAll(Password, "[a-zA-Z]")
+        If letters.Length = 0 Then
             Password = CONST_ENCRYPT_PASSWORD
-            psds = RegexGetAll(Password, "[a-zA-Z]")
+            letters = RegexGetAll(Password, "[a-zA-Z]")
         End If
 
-        Dim VipEmail = String.Empty
+        Dim key = String.Empty
         Do While True
-            For Each psd In psds
-                VipEmail += psd
-                If VipEmail.Length = 8 Then
+            For Each letter In letters
+                key += letter
+                If key.Length = 8 Then
                     Exit Do
                 End If
             Next
 
         Loop
 
-        Return VipEmail
+        Return key
 
     End Function
 
@@ -212,15 +212,15 @@ Friend Class Utils
 
             Dim byKey As Byte() = {1, 2, 3, 4, 5, 6, 7, 8}
             Dim ivdata As Byte() = {8, 7, 6, 5, 4, 3, 2, 1}
-            Dim DeKey As Byte() = Nothing
+            Dim encryptedBytes As Byte() = Nothing
             Try
-                DeKey = Convert.FromBase64String(EncryptString)
+                encryptedBytes = Convert.FromBase64String(EncryptString)
             Catch ex As Exception
                 Return String.Empty
             End Try
 
             Using descsp = New DESCryptoServiceProvider(), decryptor = descsp.CreateDecryptor(byKey, ivdata)
-                Dim ms As New MemoryStream(DeKey)
+                Dim ms As New MemoryStream(encryptedBytes)
                 Dim cs As New CryptoStream(ms, decryptor, CryptoStreamMode.Read)
                 Using sr = New StreamReader(cs)
                     Return sr.ReadToEnd()

@@ -61,7 +61,7 @@ Public Class WSServer
     Private Function StartServer(port As Integer, Optional ByRef tls As Boolean = False) As Boolean
         Try
             Dim ip = IPAddress.Loopback.ToString()
-            Dim m_superWebSocket = New WebSocketServer()
+            Dim socketServer = New WebSocketServer()
 
             Dim root = New RootConfig()
             Dim server = New ServerConfig()
@@ -78,18 +78,18 @@ Public Class WSServer
                 server.Certificate = cert
             End If
 
-            If m_superWebSocket.Setup(root, server, Nothing, Nothing, Nothing, Nothing, Nothing) = False Then
+            If socketServer.Setup(root, server, Nothing, Nothing, Nothing, Nothing, Nothing) = False Then
                 Return False
             End If
 
-            If m_superWebSocket.Start = False Then
+            If socketServer.Start = False Then
                 Return False
             End If
 
             ' Only servers that started get handlers and are kept in Messenger.WebsocketAppServers.
-            RegisterEvent(m_superWebSocket, ip, port)
+            RegisterEvent(socketServer, ip, port)
 
-            Messenger.WebsocketAppServers.Add(m_superWebSocket)
+            Messenger.WebsocketAppServers.Add(socketServer)
             Return True
 
         Catch e As Exception
@@ -98,11 +98,11 @@ Public Class WSServer
         Return False
     End Function
 
-    Private Sub RegisterEvent(m_superWebSocket As WebSocketServer, ip As String, port As Integer)
-        AddHandler m_superWebSocket.NewSessionConnected, AddressOf Websocket_NewSessionConnected
-        AddHandler m_superWebSocket.SessionClosed, AddressOf Websocket_SessionClosed
-        AddHandler m_superWebSocket.NewMessageReceived, AddressOf Websocket_NewMessageReceived
-        If m_superWebSocket.BasicSecurity = System.Security.Authentication.SslProtocols.Tls Then
+    Private Sub RegisterEvent(socketServer As WebSocketServer, ip As String, port As Integer)
+        AddHandler socketServer.NewSessionConnected, AddressOf Websocket_NewSessionConnected
+        AddHandler socketServer.SessionClosed, AddressOf Websocket_SessionClosed
+        AddHandler socketServer.NewMessageReceived, AddressOf Websocket_NewMessageReceived
+        If socketServer.BasicSecurity = System.Security.Authentication.SslProtocols.Tls Then
             Logger.i(String.Format("** wss Server started on {0}:{1}", ip, port))
         Else
             Logger.i(String.Format("** ws Server started on {0}:{1}", ip, port))
