@@ -58,7 +58,7 @@ Public Class EasyHttp
         Dim boundary As String = "----------------------------" & DateTime.Now.Ticks.ToString("x")
 
         Dim _HttpWebRequest As HttpWebRequest = HttpWebRequest.Create(Url)
-        _HttpWebRequest.ContentType = Convert.ToString("multipart/form-data; boundary=") & boundary
+        _HttpWebRequest.ContentType = "multipart/form-data; boundary=" & boundary
         _HttpWebRequest.Method = "POST"
         _HttpWebRequest.KeepAlive = True
         _HttpWebRequest.Proxy = Nothing
@@ -67,7 +67,7 @@ Public Class EasyHttp
 
         ' Each part is opened by CRLF, "--" and the boundary, so field parts and the file part are
         ' separated.
-        Dim boundaryBytes As Byte() = Encoding.ASCII.GetBytes(Convert.ToString(vbCr & vbLf & "--") & boundary & vbCr & vbLf)
+        Dim boundaryBytes As Byte() = Encoding.ASCII.GetBytes(vbCr & vbLf & "--" & boundary & vbCr & vbLf)
         Dim formDataTemplate As String = vbCr & vbLf & "--" & boundary & vbCr & vbLf & "Content-Disposition: form-data; name=""{0}""" & vbCr & vbLf & vbCr & vbLf & "{1}"
 
         If NameValueCollection IsNot Nothing Then
@@ -112,8 +112,8 @@ Public Class EasyHttp
         Dim requestStream As Stream = _HttpWebRequest.GetRequestStream()
 
         _Stream.Position = 0L
-        ' This size reduces to the stream length, so one Read copies the whole body.
-        Dim tempBuffer As Byte() = New Byte(CInt((_Stream.Length - 1L)) + 1 - 1) {}
+        ' The buffer holds the whole body, so one Read copies it.
+        Dim tempBuffer As Byte() = New Byte(CInt(_Stream.Length) - 1) {}
         _Stream.Read(tempBuffer, 0, tempBuffer.Length)
         _Stream.Close()
 

@@ -74,10 +74,8 @@ Public Class MessageHelper
     ''' </summary>
     Public Shared Function GetWindowMessage(ByVal m As Message) As String
         Try
-            Dim mystr As COPYDATASTRUCT = New COPYDATASTRUCT()
-            Dim mytype As Type = mystr.[GetType]()
-            mystr = CType(m.GetLParam(mytype), COPYDATASTRUCT)
-            Return mystr.lpData
+            Dim copyData As COPYDATASTRUCT = CType(m.GetLParam(GetType(COPYDATASTRUCT)), COPYDATASTRUCT)
+            Return copyData.lpData
         Catch
 
         End Try

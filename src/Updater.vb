@@ -164,7 +164,7 @@ Public Class Updater
 
     Public Shared Function NeedUpdate(Optional info As LaunchInfo = Nothing) As Boolean
         Try
-            Dim appName = String.Empty, apktext = String.Empty, currentVersion = String.Empty, appChannel = String.Empty
+            Dim appName = String.Empty, currentVersion = String.Empty, appChannel = String.Empty
             If info Is Nothing Then
                 appName = Config.LauncherName
                 currentVersion = My.Application.Info.Version.ToString
@@ -308,7 +308,6 @@ Public Class Updater
                                               Catch ex2 As Exception
                                               End Try
 
-                                              Dim ts = GetTimestamp()
                                               Dim parentId = Process.GetCurrentProcess.Id
                                               Dim args As String = ""
                                               Try
@@ -385,7 +384,6 @@ Public Class Updater
 
     Public Shared Sub Update(Optional info As LaunchInfo = Nothing, Optional wsConnection As WebSocketSession = Nothing)
         Dim Name As String = String.Empty
-        Dim Channel As String = String.Empty
         Dim type As enumUpdateType = enumUpdateType.App
         If info Is Nothing Then
             type = enumUpdateType.Launcher

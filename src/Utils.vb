@@ -31,11 +31,6 @@ Friend Class Utils
         Dim dataBuffer As Byte() = System.Text.Encoding.UTF8.GetBytes(ClearString)
 
         Dim hashBytes As Byte() = hmacsha1.ComputeHash(dataBuffer)
-        Dim sb As New StringBuilder()
-
-        For Each hashByte As Byte In hashBytes
-            sb.Append((hashByte.ToString() + " "))
-        Next
 
         Return Convert.ToBase64String(hashBytes)
 
@@ -136,7 +131,6 @@ Friend Class Utils
                 ret.AppendFormat("{0:X2}", b)
             Next
 
-            ret.ToString()
             Return ret.ToString()
         Catch e As Exception
             Return ClearString
@@ -164,7 +158,6 @@ Friend Class Utils
             Dim cs As New CryptoStream(ms, DES.CreateDecryptor(), CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
-            Dim ret As New StringBuilder()
             Return Encoding.UTF8.GetString(ms.ToArray())
         Catch e As Exception
             Return EncryptString
@@ -241,7 +234,7 @@ Friend Class Utils
             If regKey Is Nothing Then
                 regKey = My.Computer.Registry.CurrentUser.CreateSubKey(path)
             End If
-            regKey.SetValue(Key, Value.ToString(), Microsoft.Win32.RegistryValueKind.String)
+            regKey.SetValue(Key, Value, Microsoft.Win32.RegistryValueKind.String)
             regKey.Close()
         Catch ex As Exception
         End Try
@@ -537,8 +530,7 @@ Friend Class Utils
                 End If
 
                 Do
-                    Dim incrementedCounter As Integer = System.Threading.Interlocked.Increment(counter)
-                    counter = Math.Max(incrementedCounter, counter - 1)
+                    counter += 1
                     filepath = IO.Path.Combine(path, String.Format("{0} ({1}){2}", name, counter, ext))
                 Loop While File.Exists(filepath)
             End If
@@ -566,7 +558,7 @@ Friend Class Utils
                 Return "00:00:00"
             End If
         Else
-            Dim timespan = System.TimeSpan.FromSeconds(System.Math.Ceiling(seconds))
+            Dim timespan = System.TimeSpan.FromSeconds(seconds)
             If mmss Then
 
                 Return String.Format("{0:00}:{1:00}", (timespan.Days * 24 + timespan.Hours) * 60 + timespan.Minutes, timespan.Seconds)

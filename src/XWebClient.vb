@@ -4,7 +4,7 @@ Imports System.Threading
 
 Public Class XWebClient
     Inherits WebClient
-    Private m_timeout As Object = 30
+    Private m_timeout As Integer = 30
     Private m_extensionName As String = String.Empty
     Private m_requestHeaders As WebHeaderCollection = Nothing
     Private m_progress As Integer = -1
@@ -71,8 +71,7 @@ Public Class XWebClient
         Try
             m_requestHeaders = request.Headers
             Dim response As WebResponse = MyBase.GetWebResponse(request, result)
-            Dim contentType As String = response.ContentType
-            m_extensionName = ApacheMimeTypes.GetExtensionFromMime(contentType)
+            m_extensionName = ApacheMimeTypes.GetExtensionFromMime(response.ContentType)
             RaiseEvent ResponseHeadersReceived(Me, response)
             Return response
         Catch ex As Exception
