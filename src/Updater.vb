@@ -33,7 +33,7 @@ Public Class Updater
     Public Shared Property SkipAgentUpdate As Boolean = False
     Public Shared Property SkipAppUpdate As Boolean = False
 
-    Private Shared Property m_launcherLatestVer As String = String.Empty
+    Private Shared m_launcherLatestVer As String = String.Empty
 
     Public Shared Property LauncherLatestVer As String
         Get
@@ -44,7 +44,7 @@ Public Class Updater
         End Set
     End Property
 
-    Private Shared Property m_launcherUpdateUrl As String = String.Empty
+    Private Shared m_launcherUpdateUrl As String = String.Empty
     Public Shared Property LauncherUpdateUrl As String
         Get
             Return m_launcherUpdateUrl
@@ -357,7 +357,7 @@ Public Class Updater
         End Try
     End Sub
 
-    Private Shared Function InstallApp(appName As String, file As String, wsConnection As WebSocketSession)
+    Private Shared Function InstallApp(appName As String, file As String, wsConnection As WebSocketSession) As Boolean
         Try
             Dim p As New Process
             p.StartInfo.FileName = file

@@ -58,7 +58,7 @@ Public Class WSServer
     ''' Returns True only when both Setup and Start succeed; an exception is logged and gives False,
     ''' so the caller moves to the next port.
     ''' </summary>
-    Private Function StartServer(port As Integer, Optional ByRef tls As Boolean = False) As Boolean
+    Private Function StartServer(port As Integer, Optional tls As Boolean = False) As Boolean
         Try
             Dim ip = IPAddress.Loopback.ToString()
             Dim socketServer = New WebSocketServer()
