@@ -22,8 +22,6 @@ Public Class WebServer
 
 #Region "Constructors"
 
-#End Region
-
     ''' <summary>
     ''' Both constructors overwrite the shared Messenger.InvokeControl, so the last WebServer
     ''' created wins.
@@ -40,6 +38,8 @@ Public Class WebServer
         m_websocketPorts = WebsocketPorts
         m_httpserverPorts = HttpserverPorts
     End Sub
+
+#End Region
 
     Public Sub Start(handlerCallback As HandleWebRequestCallback)
         ' The callback is stored before the server starts so the first message finds it.
